@@ -101,7 +101,7 @@ Public Class CPanelCfg
 		End Get
 		Set(ByVal Value As String)
 			inputDirectory = Value
-			If inputDirectory Like "*\" = False Then inputDirectory += "\"
+			If inputDirectory Like "*" & Path.DirectorySeparatorChar = False Then inputDirectory += Path.DirectorySeparatorChar
 		End Set
 	End Property
 
@@ -131,7 +131,7 @@ Public Class CPanelCfg
 
 		Dim g As Graphics
 		Dim bm As New Bitmap(w, h)
-		bm.SetResolution(img.HorizontalResolution, img.VerticalResolution)
+		If img.HorizontalResolution > 0 Then bm.SetResolution(img.HorizontalResolution, img.VerticalResolution)
 		g = Graphics.FromImage(bm)
 		g.Clear(Color.Blue)
 		' ECentering.None is 0 and Center is 1, so the half-size offset applies only when
@@ -166,7 +166,7 @@ Public Class CPanelCfg
 		Dim subject As String
 		Dim value As String
 
-		srcFolder = Path.GetDirectoryName(filename) & "\"
+		srcFolder = Path.GetDirectoryName(filename) & Path.DirectorySeparatorChar
 
 		Dim line As Integer
 		line = 0
@@ -459,7 +459,7 @@ Public Class CPanelCfg
 		If (w = z) And (h = y) Then Return CType(imgSrc.Clone, Image)
 
 		Dim bm As New Bitmap(z, y)
-		bm.SetResolution(imgSrc.HorizontalResolution, imgSrc.VerticalResolution)
+		If imgSrc.HorizontalResolution > 0 Then bm.SetResolution(imgSrc.HorizontalResolution, imgSrc.VerticalResolution)
 		g = Graphics.FromImage(bm)
 		g.Clear(Color.Blue)
 		g.DrawImage(imgSrc, 0, 0)
@@ -491,11 +491,11 @@ Public Class CPanelCfg
 		ph = texsize(bi.picture.Height * w)
 
 		bm3 = New Bitmap(bi.Interval, bi.picture.Height)
-		bm3.SetResolution(bi.picture.HorizontalResolution, bi.picture.VerticalResolution)
+		If bi.picture.HorizontalResolution > 0 Then bm3.SetResolution(bi.picture.HorizontalResolution, bi.picture.VerticalResolution)
 		g3 = Graphics.FromImage(bm3)
 
 		imgBrake = New Bitmap(z, h)
-		imgBrake.SetResolution(bi.picture.HorizontalResolution, bi.picture.VerticalResolution)
+		If bi.picture.HorizontalResolution > 0 Then imgBrake.SetResolution(bi.picture.HorizontalResolution, bi.picture.VerticalResolution)
 		g1 = Graphics.FromImage(imgBrake)
 		g1.Clear(Color.Blue)
 
@@ -509,7 +509,7 @@ Public Class CPanelCfg
 		g1.Dispose()
 
 		imgPower = New Bitmap(z, ph)
-		imgPower.SetResolution(bi.picture.HorizontalResolution, bi.picture.VerticalResolution)
+		If bi.picture.HorizontalResolution > 0 Then imgPower.SetResolution(bi.picture.HorizontalResolution, bi.picture.VerticalResolution)
 		g2 = Graphics.FromImage(imgPower)
 		g2.Clear(Color.Blue)
 
@@ -536,7 +536,7 @@ Public Class CPanelCfg
 
 		Dim g As Graphics
 		Dim bm As New Bitmap(512, IIf(panel.picture.Height > 256, 512, 256))
-		bm.SetResolution(panel.picture.HorizontalResolution, panel.picture.VerticalResolution)
+		If panel.picture.HorizontalResolution > 0 Then bm.SetResolution(panel.picture.HorizontalResolution, panel.picture.VerticalResolution)
 		g = Graphics.FromImage(bm)
 		g.Clear(Color.Blue)
 		g.DrawImage(panel.picture, 0, 0)
@@ -568,11 +568,11 @@ Public Class CPanelCfg
 
 	''' <summary>
 	''' Rejects names that resolve outside outputDirectory, such as "..\x.bmp". The trailing
-	''' backslash keeps a sibling folder like "d3d2" from passing the prefix test.
+	''' separator keeps a sibling folder like "d3d2" from passing the prefix test.
 	''' </summary>
 	Private Function OutputPath(ByVal name As String) As String
 		Dim basePath As String = Path.GetFullPath(outputDirectory)
-		If Not basePath.EndsWith("\") Then basePath &= "\"
+		If Not basePath.EndsWith(Path.DirectorySeparatorChar) Then basePath &= Path.DirectorySeparatorChar
 		Dim fullPath As String = Path.GetFullPath(outputDirectory & name)
 		If Not fullPath.StartsWith(basePath, StringComparison.OrdinalIgnoreCase) Then
 			Throw New ArgumentException("The file name must refer to a location inside the output folder: " & name)
@@ -597,7 +597,7 @@ Public Class CPanelCfg
 	''' entries reference that folder relatively.
 	''' </summary>
 	Public Sub Upgrade(ByVal filename As String)
-		outputDirectory = Path.GetDirectoryName(filename) & "\" & textureFolder
+		outputDirectory = Path.GetDirectoryName(filename) & Path.DirectorySeparatorChar & textureFolder.Replace("\"c, Path.DirectorySeparatorChar)
 		Directory.CreateDirectory(outputDirectory)
 
 		Dim fs As New FileStream(filename, FileMode.Create)
