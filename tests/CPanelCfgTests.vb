@@ -243,6 +243,44 @@ Maximum = 120", text)
 	End Sub
 
 	<Fact>
+	Public Sub UpgradeBakesGaugeFacesIntoPanel()
+		Bmp("panel.bmp", 480, 200, Color.Gray)
+		Bmp("prs_low.bmp", 64, 200, Color.Black)
+		Bmp("lime.bmp", 40, 40, Color.Lime)
+		Bmp("yellow.bmp", 40, 40, Color.Yellow)
+		Bmp("white.bmp", 20, 20, Color.White)
+		' The speedometer's face is red with a blue corner, which must leave the panel showing.
+		Using bm As New Bitmap(40, 40), g As Graphics = Graphics.FromImage(bm)
+			g.Clear(Color.Red)
+			g.FillRectangle(Brushes.Blue, 0, 0, 10, 10)
+			bm.Save(Path.Combine(dir, "red.bmp"), ImageFormat.Bmp)
+		End Using
+
+		Upgrade("[Speedometer]
+Background = red.bmp
+Center = 100, 100
+[PressureGauge]
+Background = lime.bmp
+Center = 200, 100
+LowerNeedle = bc : #FF0000
+[Watch]
+Background = yellow.bmp
+Center = 300, 100
+[PilotLamp]
+TurnOff = white.bmp
+Corner = 400, 50
+")
+
+		Using panel As New Bitmap(Path.Combine(dir, "d3d", "panel.bmp"))
+			Assert.Equal(Color.Red.ToArgb, panel.GetPixel(100, 100).ToArgb)
+			Assert.Equal(Color.Lime.ToArgb, panel.GetPixel(200, 100).ToArgb)
+			Assert.Equal(Color.Yellow.ToArgb, panel.GetPixel(300, 100).ToArgb)
+			Assert.Equal(Color.White.ToArgb, panel.GetPixel(405, 55).ToArgb)
+			Assert.Equal(Color.Gray.ToArgb, panel.GetPixel(85, 85).ToArgb)
+		End Using
+	End Sub
+
+	<Fact>
 	Public Sub UpgradeRefusesNameOutsideTextureFolder()
 		Directory.CreateDirectory(Path.Combine(dir, "sub"))
 		Bmp("sub/panel.bmp", 480, 200, Color.Gray)
