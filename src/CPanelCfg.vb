@@ -120,6 +120,7 @@ Public Class CPanelCfg
 	Private Declare Function CreateCompatibleDC Lib "gdi32" (ByVal hdc As IntPtr) As IntPtr
 	Private Declare Function SelectObject Lib "gdi32" (ByVal hdc As IntPtr, ByVal hObject As IntPtr) As IntPtr
 	Private Declare Function DeleteDC Lib "gdi32" (ByVal hdc As IntPtr) As Boolean
+	Private Declare Function DeleteObject Lib "gdi32" (ByVal hObject As IntPtr) As Boolean
 
 	''' <summary>
 	''' Paints img onto a panel-sized bitmap cleared to blue, then copies it onto hdc with
@@ -142,12 +143,14 @@ Public Class CPanelCfg
 		Dim dcMask As IntPtr = CreateCompatibleDC(hdc)
 		' The previous object is selected back before DeleteDC, so the memory DC is deleted
 		' holding its original bitmap.
-		Dim oPrev As IntPtr = SelectObject(dcMask, bm.GetHbitmap)
+		Dim hbm As IntPtr = bm.GetHbitmap
+		Dim oPrev As IntPtr = SelectObject(dcMask, hbm)
 		' 255 * 256 ^ 2 = &HFF0000. A Win32 COLORREF stores bytes as 0x00BBGGRR, so this is pure
 		' blue, matching TransparentColor = #0000FF in the output.
 		TransparentBlt(hdc, 0, 0, w, h, dcMask, 0, 0, w, h, 255 * 256 ^ 2)
 		SelectObject(dcMask, oPrev)
 		DeleteDC(dcMask)
+		DeleteObject(hbm)
 		bm.Dispose()
 	End Sub
 
@@ -229,8 +232,8 @@ Public Class CPanelCfg
 							data = InStatment(data)
 							If Left(data, 1) = "[" Then
 								' min and max are scaled by the unit factor once, when the next
-								' header ends the block. This makes key order inside the block
-								' irrelevant.
+								' header or the end of the file ends the block. This makes key
+								' order inside the block irrelevant.
 								.max = .max * .unit
 								.min = .min * .unit
 								Exit Do
@@ -268,8 +271,9 @@ Public Class CPanelCfg
 									.digi = (Val(value) = 1)
 								Case Else
 									' Keys not listed above are treated as needle lines. The key
-									' text taken from data picks the layer, and a lower or upper
-									' needle grows the array at needleIdx.
+									' text taken from data picks the layer, a lower or upper
+									' needle grows the array at needleIdx, and any other key is
+									' skipped.
 									If Len(data) Then
 										Select Case RTrim(SplitLeft(data, "=")).ToLower
 											Case "下針", "lowerhand", "lowerneedle"
@@ -278,6 +282,8 @@ Public Class CPanelCfg
 											Case "上針", "upperhand", "upperneedle"
 												ReDim Preserve .needle(.needleIdx)
 												.needle(.needleIdx).layer = UPPER
+											Case Else
+												Continue Do
 										End Select
 										Dim sbj As String
 										' The value has the form subject:colour. The part before
@@ -308,6 +314,7 @@ Public Class CPanelCfg
 									End If
 							End Select
 						Loop
+						If Left(data, 1) <> "[" Then .max = .max * .unit : .min = .min * .unit
 					End With
 					n += 1
 				Case "[速度計]", "[speedometer]", "[speedindicator]"
@@ -642,7 +649,7 @@ Public Class CPanelCfg
 				If .digi Then
 					' This Layer line ends the cover's PilotLamp section. The cover sits above the
 					' digital gauge (4) or the needle (9).
-					sw.WriteLine("Layer = 5")
+					If .cvImage IsNot Nothing Then sw.WriteLine("Layer = 5")
 
 					sw.WriteLine()
 					sw.WriteLine("[DigitalGauge]")
@@ -659,7 +666,7 @@ Public Class CPanelCfg
 					sw.WriteLine("Maximum = " & CStr(.max))
 					sw.WriteLine("Step = 2")
 				Else
-					sw.WriteLine("Layer = 10")
+					If .cvImage IsNot Nothing Then sw.WriteLine("Layer = 10")
 
 					' Needle images come from NeedleDirectory and are copied beside the other
 					' textures.
@@ -701,7 +708,7 @@ Public Class CPanelCfg
 					End If
 
 					If .digi Then
-						sw.WriteLine("Layer = 5")
+						If .cvImage IsNot Nothing Then sw.WriteLine("Layer = 5")
 
 						sw.WriteLine()
 						sw.WriteLine("[DigitalGauge]")
@@ -716,7 +723,7 @@ Public Class CPanelCfg
 						sw.WriteLine("Maximum = " & CStr(.max))
 						sw.WriteLine("Step = 10")
 					Else
-						sw.WriteLine("Layer = 10")
+						If .cvImage IsNot Nothing Then sw.WriteLine("Layer = 10")
 						For idx2 = 0 To UBound(.needle)
 							If .needle(idx2).subject.Length = 0 Then Continue For
 

@@ -1,6 +1,6 @@
 /*
- * Stand-in for the Windows DLLs that CPanelCfg.GaugeBlt calls: CreateCompatibleDC, SelectObject and
- * DeleteDC (gdi32) and TransparentBlt (msimg32.dll), for Mono on Linux, where pug.dll.config sends
+ * Stand-in for the Windows DLLs that CPanelCfg.GaugeBlt calls: CreateCompatibleDC, SelectObject,
+ * DeleteDC and DeleteObject (gdi32) and TransparentBlt (msimg32.dll), for Mono on Linux, where pug.dll.config sends
  * both DLLs here. Mono's System.Drawing hands libgdiplus objects for the handles: Graphics.GetHdc
  * gives the GpGraphics and Bitmap.GetHbitmap a GpBitmap. A memory DC only holds its bitmap.
  */
@@ -11,6 +11,7 @@ typedef struct {
 } MemoryDC;
 
 /* The libgdiplus flat API used here. */
+int GdipDisposeImage(void *image);
 int GdipGetDC(void *graphics, void **hdc);
 int GdipReleaseDC(void *graphics, void *hdc);
 int GdipCreateImageAttributes(void **attributes);
@@ -37,6 +38,12 @@ int DeleteDC(void *hdc)
 {
 	free(hdc);
 	return 1;
+}
+
+/* Frees the bitmap copy that Bitmap.GetHbitmap made. */
+int DeleteObject(void *object)
+{
+	return GdipDisposeImage(object) == 0;
 }
 
 /*

@@ -71,7 +71,13 @@ Width = 16
 Number = digits.bmp
 Corner = 400, 20
 Size = 10, 12
-")
+[PressureGauge]
+Center = 200, 200
+Radius = 20
+Unit = kgf/cm2
+Maximum = 5
+Step = 1
+UpperNeedle = bp : #0000FF")
 
 		Assert.Equal("Version 1.0
 
@@ -121,6 +127,21 @@ InitialAngle = -135
 LastAngle = 135
 Minimum = 0
 Maximum = 980
+NaturalFreq = 0
+
+[Needle]
+Subject = bp
+Location = 200, 200
+DaytimeImage = d3d\prs_up.bmp
+Color = #0000FF
+TransparentColor = #000000
+Origin = 32, 164
+Layer = 9
+Radius = 20
+InitialAngle = -135
+LastAngle = 135
+Minimum = 0
+Maximum = 490
 NaturalFreq = 0
 
 [DigitalNumber]
