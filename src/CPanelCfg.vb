@@ -84,14 +84,14 @@ Public Class CPanelCfg
 	Private inputDirectory As String = String.Empty
 	Private outputDirectory As String = String.Empty
 	Private textureFolder As String = "d3d\"
-	Private nothes As Integer = 5
+	Private notches As Integer = 5
 
 	Public Property PowerNotchCount() As Integer
 		Get
-			Return nothes
+			Return notches
 		End Get
 		Set(ByVal Value As Integer)
-			nothes = Value
+			notches = Value
 		End Set
 	End Property
 
@@ -476,8 +476,8 @@ Public Class CPanelCfg
 	End Function
 
 	''' <summary>
-	''' The source is a horizontal strip of frames, each bi.Interval pixels wide. Frames from nothes
-	''' onward become stacked brake frames. Frames 0 to nothes-1 become power rows 1 to nothes in
+	''' The source is a horizontal strip of frames, each bi.Interval pixels wide. Frames from notches
+	''' onward become stacked brake frames. Frames 0 to notches-1 become power rows 1 to notches in
 	''' reverse order, and row 0 stays blue.
 	''' </summary>
 	Private Sub TrBrakeI(ByVal bi As SBrakeI, ByRef imgPower As Bitmap, ByRef imgBrake As Bitmap)
@@ -489,8 +489,8 @@ Public Class CPanelCfg
 
 		' bi.Interval must be nonzero. For example, width 416, Interval 32 and 5 notches give 13
 		' frames, so n = 8 brake frames.
-		n = bi.picture.Width \ bi.Interval - nothes
-		w = nothes + 1
+		n = bi.picture.Width \ bi.Interval - notches
+		w = notches + 1
 		z = texsize(bi.Interval)
 		' Frames are stacked vertically, each picture.Height tall. For example, height 24 with 8
 		' frames gives texsize(192) = 256.
@@ -508,8 +508,8 @@ Public Class CPanelCfg
 
 		idx = 0
 		Do While idx < n
-			' The negative offset shifts frame idx + nothes into the one-frame bitmap bm3.
-			g3.DrawImage(bi.picture, (-idx - nothes) * bi.Interval, 0)
+			' The negative offset shifts frame idx + notches into the one-frame bitmap bm3.
+			g3.DrawImage(bi.picture, (-idx - notches) * bi.Interval, 0)
 			g1.DrawImage(bm3, 0, idx * bi.picture.Height)
 			idx += 1
 		Loop
@@ -522,9 +522,9 @@ Public Class CPanelCfg
 
 		idx = 1
 		Do While idx < w
-			' Row idx gets source frame nothes - idx. With 5 notches, row 1 shows frame 4 and row
+			' Row idx gets source frame notches - idx. With 5 notches, row 1 shows frame 4 and row
 			' 5 shows frame 0.
-			g3.DrawImage(bi.picture, (idx - nothes) * bi.Interval, 0)
+			g3.DrawImage(bi.picture, (idx - notches) * bi.Interval, 0)
 			g2.DrawImage(bm3, 0, idx * bi.picture.Height)
 			idx += 1
 		Loop
