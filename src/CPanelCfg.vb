@@ -16,7 +16,7 @@ Public Class CPanelCfg
 	Private Structure SGauge
 		Public bgImage As Image
 		Public back As String
-		Public lap As String
+		Public cover As String
 		Public cvImage As Image
 		Public x As Integer
 		Public y As Integer
@@ -115,7 +115,7 @@ Public Class CPanelCfg
 		End Set
 	End Property
 
-	Private Declare Auto Function TransparentBlt Lib "msimg32.dll" (ByVal hdcDest As IntPtr, ByVal nXOriginDest As Integer, ByVal nYOriginDest As Integer, ByVal nWidthDest As Integer, ByVal hHeightDest As Integer, ByVal hdcSrc As IntPtr, ByVal nXOriginSrc As Integer, ByVal nYOriginSrc As Integer, ByVal nWidthSrc As Integer, ByVal nHeightSrc As Integer, ByVal crTransparent As Integer) As Boolean
+	Private Declare Auto Function TransparentBlt Lib "msimg32.dll" (ByVal hdcDest As IntPtr, ByVal nXOriginDest As Integer, ByVal nYOriginDest As Integer, ByVal nWidthDest As Integer, ByVal nHeightDest As Integer, ByVal hdcSrc As IntPtr, ByVal nXOriginSrc As Integer, ByVal nYOriginSrc As Integer, ByVal nWidthSrc As Integer, ByVal nHeightSrc As Integer, ByVal crTransparent As Integer) As Boolean
 
 	Private Declare Function CreateCompatibleDC Lib "gdi32" (ByVal hdc As IntPtr) As IntPtr
 	Private Declare Function SelectObject Lib "gdi32" (ByVal hdc As IntPtr, ByVal hObject As IntPtr) As IntPtr
@@ -140,16 +140,16 @@ Public Class CPanelCfg
 		g.DrawImage(img, x - centering * img.Width \ 2, y - centering * img.Height \ 2)
 		g.Dispose()
 
-		Dim dcMask As IntPtr = CreateCompatibleDC(hdc)
+		Dim dcSrc As IntPtr = CreateCompatibleDC(hdc)
 		' The previous object is selected back before DeleteDC, so the memory DC is deleted
 		' holding its original bitmap.
 		Dim hbm As IntPtr = bm.GetHbitmap
-		Dim oPrev As IntPtr = SelectObject(dcMask, hbm)
+		Dim oPrev As IntPtr = SelectObject(dcSrc, hbm)
 		' 255 * 256 ^ 2 = &HFF0000. A Win32 COLORREF stores bytes as 0x00BBGGRR, so this is pure
 		' blue, matching TransparentColor = #0000FF in the output.
-		TransparentBlt(hdc, 0, 0, w, h, dcMask, 0, 0, w, h, 255 * 256 ^ 2)
-		SelectObject(dcMask, oPrev)
-		DeleteDC(dcMask)
+		TransparentBlt(hdc, 0, 0, w, h, dcSrc, 0, 0, w, h, 255 * 256 ^ 2)
+		SelectObject(dcSrc, oPrev)
+		DeleteDC(dcSrc)
 		DeleteObject(hbm)
 		bm.Dispose()
 	End Sub
@@ -244,8 +244,8 @@ Public Class CPanelCfg
 									.back = AddExtension(value, ".bmp")
 									.bgImage = Image.FromFile(srcFolder & .back, False)
 								Case "ふた", "cover"
-									.lap = AddExtension(value, ".bmp")
-									.cvImage = Image.FromFile(srcFolder & .lap)
+									.cover = AddExtension(value, ".bmp")
+									.cvImage = Image.FromFile(srcFolder & .cover)
 								Case "中心", "center"
 									.x = Val(RTrim(SplitLeft(value, ",")))
 									.y = Val(LTrim(SplitRight(value, ",")))
@@ -334,8 +334,8 @@ Public Class CPanelCfg
 									.bgImage = Image.FromFile(srcFolder & .back, False)
 								Case "atc"
 								Case "ふた", "cover"
-									.lap = AddExtension(value, ".bmp")
-									.cvImage = Image.FromFile(srcFolder & .lap)
+									.cover = AddExtension(value, ".bmp")
+									.cvImage = Image.FromFile(srcFolder & .cover)
 								Case "中心", "center"
 									data = value
 									.x = Val(RTrim(SplitLeft(data, ",")))
@@ -458,14 +458,14 @@ Public Class CPanelCfg
 	''' source.
 	''' </summary>
 	Private Function TrTex(ByVal imgSrc As Image) As Image
-		Dim z, y, w, h As Integer
+		Dim texW, texH, w, h As Integer
 		Dim g As Graphics
 
 		w = imgSrc.Width : h = imgSrc.Height
-		z = texsize(w) : y = texsize(h)
-		If (w = z) And (h = y) Then Return CType(imgSrc.Clone, Image)
+		texW = texsize(w) : texH = texsize(h)
+		If (w = texW) And (h = texH) Then Return CType(imgSrc.Clone, Image)
 
-		Dim bm As New Bitmap(z, y)
+		Dim bm As New Bitmap(texW, texH)
 		If imgSrc.HorizontalResolution > 0 Then bm.SetResolution(imgSrc.HorizontalResolution, imgSrc.VerticalResolution)
 		g = Graphics.FromImage(bm)
 		g.Clear(Color.Blue)
@@ -483,19 +483,19 @@ Public Class CPanelCfg
 	Private Sub TrBrakeI(ByVal bi As SBrakeI, ByRef imgPower As Bitmap, ByRef imgBrake As Bitmap)
 		Dim g1, g2, g3 As Graphics
 		Dim z As Integer
-		Dim w, h, n, ph As Integer
+		Dim rows, h, n, ph As Integer
 		Dim idx As Integer
 		Dim bm3 As Bitmap
 
 		' bi.Interval must be nonzero. For example, width 416, Interval 32 and 5 notches give 13
 		' frames, so n = 8 brake frames.
 		n = bi.picture.Width \ bi.Interval - notches
-		w = notches + 1
+		rows = notches + 1
 		z = texsize(bi.Interval)
 		' Frames are stacked vertically, each picture.Height tall. For example, height 24 with 8
 		' frames gives texsize(192) = 256.
 		h = texsize(bi.picture.Height * n)
-		ph = texsize(bi.picture.Height * w)
+		ph = texsize(bi.picture.Height * rows)
 
 		bm3 = New Bitmap(bi.Interval, bi.picture.Height)
 		If bi.picture.HorizontalResolution > 0 Then bm3.SetResolution(bi.picture.HorizontalResolution, bi.picture.VerticalResolution)
@@ -521,7 +521,7 @@ Public Class CPanelCfg
 		g2.Clear(Color.Blue)
 
 		idx = 1
-		Do While idx < w
+		Do While idx < rows
 			' Row idx gets source frame notches - idx. With 5 notches, row 1 shows frame 4 and row
 			' 5 shows frame 0.
 			g3.DrawImage(bi.picture, (idx - notches) * bi.Interval, 0)
@@ -634,7 +634,7 @@ Public Class CPanelCfg
 			If .rad <> 0 Then
 				If .cvImage IsNot Nothing Then
 					iimg = TrTex(.cvImage)
-					iimg.Save(OutputPath(.lap), ImageFormat.Bmp)
+					iimg.Save(OutputPath(.cover), ImageFormat.Bmp)
 					iimg.Dispose()
 
 					sw.WriteLine()
@@ -643,7 +643,7 @@ Public Class CPanelCfg
 					' The location is the top-left of the cover, matching the centred placement
 					' used by GaugeBlt.
 					sw.WriteLine("Location = " & CStr(.x - .cvImage.Width \ 2) & ", " & CStr(.y - .cvImage.Height \ 2))
-					sw.WriteLine("DaytimeImage = " & textureFolder & .lap)
+					sw.WriteLine("DaytimeImage = " & textureFolder & .cover)
 					sw.WriteLine("TransparentColor = #0000FF")
 				End If
 				If .digi Then
@@ -696,14 +696,14 @@ Public Class CPanelCfg
 				With prsGauge(idx1)
 					If .cvImage IsNot Nothing Then
 						iimg = TrTex(.cvImage)
-						iimg.Save(OutputPath(.lap), ImageFormat.Bmp)
+						iimg.Save(OutputPath(.cover), ImageFormat.Bmp)
 						iimg.Dispose()
 
 						sw.WriteLine()
 						sw.WriteLine("[PilotLamp]")
 						sw.WriteLine("Subject = true")
 						sw.WriteLine("Location = " & CStr(.x - .cvImage.Width \ 2) & ", " & CStr(.y - .cvImage.Height \ 2))
-						sw.WriteLine("DaytimeImage = " & textureFolder & .lap)
+						sw.WriteLine("DaytimeImage = " & textureFolder & .cover)
 						sw.WriteLine("TransparentColor = #0000FF")
 					End If
 
