@@ -1,4 +1,4 @@
-Imports system
+Imports System
 Imports System.IO
 Imports System.Drawing
 Imports System.Drawing.Imaging
@@ -337,9 +337,8 @@ Public Class CPanelCfg
 									.cover = AddExtension(value, ".bmp")
 									.cvImage = Image.FromFile(srcFolder & .cover)
 								Case "中心", "center"
-									data = value
-									.x = Val(RTrim(SplitLeft(data, ",")))
-									.y = Val(LTrim(SplitRight(data, ",")))
+									.x = Val(RTrim(SplitLeft(value, ",")))
+									.y = Val(LTrim(SplitRight(value, ",")))
 								Case "針", "hand", "needle"
 									.needle(0).col = ToColorRgb(value)
 								Case "半径", "radius"
@@ -592,7 +591,7 @@ Public Class CPanelCfg
 	''' 512, and 0 or negative → 8.
 	''' </summary>
 	Private Function texsize(ByVal v As Integer) As Integer
-		Dim i As Integer = 3 + 5
+		Dim i As Integer = 8
 		Do While i < v
 			i = i * 2
 		Loop
@@ -783,8 +782,8 @@ Public Class CPanelCfg
 					' drawn on top.
 					sw.WriteLine("Layer = " & CStr(idx1 + UPPER - 2))
 					sw.WriteLine("Radius = " & CStr(.rad))
-					sw.WriteLine("InitialAngle = " & CStr(0))
-					sw.WriteLine("LastAngle = " & CStr(360))
+					sw.WriteLine("InitialAngle = 0")
+					sw.WriteLine("LastAngle = 360")
 					If idx1 = 0 Then
 						sw.WriteLine("Minimum = 0")
 						sw.WriteLine("Maximum = 12")
